@@ -259,7 +259,7 @@ Public Class MILEBEXMessengerLib
             Else
                 If Me.__strFilePath IsNot Nothing AndAlso Me.__strFilePath.Trim.Length > 0 Then
                     If Me.__FTPFileUpload(Me.__strFilePath) Then
-                        Me.__strFilePath = "http://203.0.113.10/tally/whatsapp/Files/" & Me.__strFileName
+                        Me.__strFilePath = "http://" & FTP_SERVER & "/tally/whatsapp/Files/" & Me.__strFileName
                     Else
                         Me.__intResult = enmRequestResult.FailToUpload
                         Me.__strResponse = MILEBEXMessengerLib.MSG_FILE_NOT_FOUND
@@ -338,7 +338,7 @@ Public Class MILEBEXMessengerLib
                 Case enmContentType.ctJSON : strContentType = "application/json"
             End Select
 
-            Me.__strURL = "https://pickyassist.com/app/api/v2/push"
+            Me.__strURL = PICKY_ASSIST_URL
             httpRequest = HttpWebRequest.Create(Me.__strURL)
             httpRequest.ContentType = strContentType
             httpRequest.Method = IIf(Me.__intMethodType = enmMethodType.mtPost, "POST", "GET")
@@ -524,7 +524,7 @@ Public Class MILEBEXMessengerLib
         Try
             Dim strURL As String
             Dim strResponse As String
-            strURL = "https://www.messaging-portal.example/tally_reg/api.php?" & _
+            strURL = PORTAL_URL & "?" & _
                      "action=get_balance"
             strURL = strURL & "&reg_id=" & Me.__intRegistraitonID & _
                      "&user_pass_key=" & Me.__strAuthKey & _
@@ -555,7 +555,7 @@ Public Class MILEBEXMessengerLib
         Try
             Dim strURL As String
             Dim strResponse As String
-            strURL = "https://www.messaging-portal.example/tally_reg/api.php?" & _
+            strURL = PORTAL_URL & "?" & _
                      "action=update_balance"
             strURL = strURL & "&" & "reg_id=" & Me.__intRegistraitonID & _
                      "&" & "balance=" & Me.__intBalance
@@ -627,7 +627,7 @@ Public Class MILEBEXMessengerLib
             strFTPUserName = "<FTP_USER>"
             strFTPPassword = "<FTP_PASSWORD>"
 
-            strFTPServer = "203.0.113.10"
+            strFTPServer = FTP_SERVER
 
             strFTPRootFolder = "/httpdocs/tally/whatsapp"
             intPort = "21"
@@ -686,7 +686,7 @@ Public Class MILEBEXMessengerLib
             strFTPUserName = "<FTP_USER>"
             strFTPPassword = "<FTP_PASSWORD>"
 
-            strFTPServer = "203.0.113.10"
+            strFTPServer = FTP_SERVER
             strFTPRootFolder = "/httpdocs/tally/whatsapp"
             intPort = "21"
             Try
