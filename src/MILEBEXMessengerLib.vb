@@ -250,11 +250,11 @@ Public Class MILEBEXMessengerLib
                 Return Me.__intResult
             ElseIf Me.__intBalance < 1 Then
                 Me.__intResult = enmRequestResult.InsufficientBalance
-                Me.__strMessage = MILEBEXMessengerLib.MSG_BALANCE_NOT_AVAILABLE
+                Me.__strResponse = MILEBEXMessengerLib.MSG_BALANCE_NOT_AVAILABLE
                 Return Me.__intResult
             ElseIf strMobileNos.Count > Me.__intBalance Then
                 Me.__intResult = enmRequestResult.InsufficientBalance
-                Me.__strMessage = MILEBEXMessengerLib.MSG_BALANCE_NOT_AVAILABLE
+                Me.__strResponse = MILEBEXMessengerLib.MSG_BALANCE_NOT_AVAILABLE
                 Return Me.__intResult
             Else
                 If Me.__strFilePath IsNot Nothing AndAlso Me.__strFilePath.Trim.Length > 0 Then
@@ -290,7 +290,7 @@ Public Class MILEBEXMessengerLib
             End If
         Catch ex As Exception
             Me.__intResult = enmRequestResult.ErrorSendingMessage
-            Me.__strMessage = MSG_UNKNOWN_FAILURE
+            Me.__strResponse = MSG_UNKNOWN_FAILURE
         End Try
         Return Me.__intResult
     End Function
