@@ -624,8 +624,8 @@ Public Class MILEBEXMessengerLib
             Dim intPort As Integer
             Dim objFTP As clsFTP
             Dim IsLoggedIn As Boolean
-            strFTPUserName = "<FTP_USER>"
-            strFTPPassword = "<FTP_PASSWORD>"
+            strFTPUserName = FTP_USER_NAME
+            strFTPPassword = FTP_PASSWORD
 
             strFTPServer = FTP_SERVER
 
@@ -683,8 +683,8 @@ Public Class MILEBEXMessengerLib
             Dim intPort As Integer
             Dim objFTP As clsFTP
             Dim IsLoggedIn As Boolean
-            strFTPUserName = "<FTP_USER>"
-            strFTPPassword = "<FTP_PASSWORD>"
+            strFTPUserName = FTP_USER_NAME
+            strFTPPassword = FTP_PASSWORD
 
             strFTPServer = FTP_SERVER
             strFTPRootFolder = "/httpdocs/tally/whatsapp"

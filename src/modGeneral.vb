@@ -1,9 +1,11 @@
 Module modGeneral
-    Public Const CONNECTION_STRING As String = "Data Source=10.10.10.50;User Id=root;Database=universal;Password=<password>;Max Pool Size=150"
+    Public ReadOnly CONNECTION_STRING As String = ConfigurationManager.AppSettings("ConnectionString")
     Public Const CONNECTION_PROVIDER As String = ""
     Public ReadOnly PICKY_ASSIST_URL As String = If(ConfigurationManager.AppSettings("PickyAssistURL"), "https://pickyassist.com/app/api/v2/push")
     Public ReadOnly PORTAL_URL As String = If(ConfigurationManager.AppSettings("PortalURL"), "https://www.messaging-portal.example/tally_reg/api.php")
     Public ReadOnly FTP_SERVER As String = If(ConfigurationManager.AppSettings("FTPServer"), "203.0.113.10")
+    Public ReadOnly FTP_USER_NAME As String = ConfigurationManager.AppSettings("FTPUserName")
+    Public ReadOnly FTP_PASSWORD As String = ConfigurationManager.AppSettings("FTPPassword")
 
     Public Function IsValidDataSet(ByVal dsData As DataSet, Optional ByVal DoNotCheckCount As Boolean = False) As Boolean
         ' Starts False, so a Nothing dataset or any failed check returns False instead of

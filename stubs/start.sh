@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts the stand-ins in the background, skipping one that already runs: the web stand-in (push API and portal,
 # WebStub.vb) on 127.0.0.1:8085, and Debian's pyftpdlib, a real FTP server, on 127.0.0.1:21 with the user and
-# password that MILEBEXMessengerLib names. Installs Mono and pyftpdlib first where the machine lacks them.
+# password that the App.config files name. Installs Mono and pyftpdlib first where the machine lacks them.
 set -e
 cd "$(dirname "$0")"
 if ! dpkg -s mono-complete python3-pyftpdlib > /dev/null 2>&1; then
