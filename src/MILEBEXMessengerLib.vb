@@ -427,7 +427,9 @@ Public Class MILEBEXMessengerLib
                 strPAStatusCode = objJSON.Deserialize(Of PAStatus)(strResponse).status
                 Select Case strPAStatusCode
                     Case enmPAStatusCode.Success : Me.__intResult = enmRequestResult.Success : strResponse = MSG_SUCCESS
-                    Case enmPAStatusCode.InvalidMobileNumber : Me.__intResult = enmRequestResult.EmptyNumberList : strResponse = MSG_EMPTY_NUMBER
+                    Case enmPAStatusCode.AuthenticationFailed : Me.__intResult = enmRequestResult.UnAuthorized : strResponse = MSG_AUTH_FAIL
+                    Case enmPAStatusCode.EmptyNumberList : Me.__intResult = enmRequestResult.EmptyNumberList : strResponse = MSG_EMPTY_NUMBER
+                    Case enmPAStatusCode.InvalidMobileNumber : Me.__intResult = enmRequestResult.InvalidMobileNumber : strResponse = MSG_INVALID_MOBILE
                     Case enmPAStatusCode.InsufficientBalance : Me.__intResult = enmRequestResult.InsufficientBalance : strResponse = MSG_BALANCE_NOT_AVAILABLE
                     Case enmPAStatusCode.UnableToCommunicateWithYourPhone : Me.__intResult = enmRequestResult.UnableToCommunicateWithYourPhone : strResponse = MSG_CAN_NOT_CONNECT_PHONE
                     Case enmPAStatusCode.APIIsNotActiveForThisPlan : Me.__intResult = enmRequestResult.APIIsNotActiveForThisPlan : strResponse = MSG_API_NOT_ACTIVE

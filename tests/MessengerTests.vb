@@ -80,8 +80,8 @@ Public Class MessengerTests
         Assert.Equal(MILEBEXMessengerLib.enmRequestResult.MessageCanNotbeEmpty, objMessenger.RequestResult)
 
         objMessenger = New MILEBEXMessengerLib
-        Assert.Equal("Unknown Error Sending Message", objMessenger.SendMessageViaURL("", "", "1", "1", "2", "1", "9876543210", "Hi", "", "", "25", "k", "s"))
-        Assert.Equal(MILEBEXMessengerLib.enmRequestResult.UnknownFailure, objMessenger.RequestResult)
+        Assert.Equal("Authorization Failed", objMessenger.SendMessageViaURL("", "", "1", "1", "2", "1", "9876543210", "Hi", "", "", "25", "k", "s"))
+        Assert.Equal(MILEBEXMessengerLib.enmRequestResult.UnAuthorized, objMessenger.RequestResult)
         Assert.Equal(5, objMessenger.CheckAvailableBalance("25", "k", "s"))
     End Sub
 
