@@ -196,7 +196,7 @@ Public Class MILEBEXMessengerLib
             For Each strCurrentMobileNo In strNos
                 strJSON &= "{" & _
                     String.Format("""{0}"" : ""{1}""", "number", __PrepareMobileNo(strCurrentMobileNo)) & "," & _
-                    String.Format("""{0}"" : ""{1}""", "message", __strMessage) & "},"
+                    String.Format("""{0}"" : ""{1}""", "message", HttpUtility.JavaScriptStringEncode(__strMessage)) & "},"
             Next
             strJSON = Mid(strJSON, 1, Len(strJSON) - 1)
             Return strJSON
@@ -358,7 +358,7 @@ Public Class MILEBEXMessengerLib
                         Me.__strJSONBody = "{" & _
                             String.Format("""{0}"" : ""{1}""", "token", Me.__strToken) & "," & _
                             String.Format("""{0}"" : ""{1}""", "application", Me.__intAppType) & "," & _
-                         String.Format("""{0}"" : ""{1}""", "globalmessage", Me.__strMessage) & "," & _
+                         String.Format("""{0}"" : ""{1}""", "globalmessage", HttpUtility.JavaScriptStringEncode(Me.__strMessage)) & "," & _
                       String.Format("""{0}"" : {1}", "data", "[" & Me.FinalMessage & "]") & _
                       "}"
                     End If

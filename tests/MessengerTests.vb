@@ -10,7 +10,7 @@ Public Class MessengerTests
     <Fact>
     Public Sub SendsTextToEachNumberAndWritesBalanceBack()
         Dim objMessenger As New MILEBEXMessengerLib
-        Dim strMessage As String = "Hello " & Now.Ticks
+        Dim strMessage As String = "Say ""Hello"" \ " & Now.Ticks
         objMessenger.UpdateBalance(21, 5)
         objMessenger.Token = "tok"
         objMessenger.ProviderType = MILEBEXMessengerLib.enmProviderType.ptPickyAssist
