@@ -243,6 +243,7 @@ Public Class MILEBEXMessengerLib
     End Function
     Public Function SendMessage() As enmRequestResult
         Dim IsFailed As Boolean
+        Dim strFilePath As String = Me.__strFilePath
         Try
             Dim strMobileNos() As String = Me.__strMobileNo.Trim.Split(",")
             Me.__CheckBalance()
@@ -292,6 +293,7 @@ Public Class MILEBEXMessengerLib
             Me.__intResult = enmRequestResult.ErrorSendingMessage
             Me.__strResponse = MSG_UNKNOWN_FAILURE
         End Try
+        Me.__strFilePath = strFilePath
         Return Me.__intResult
     End Function
     Public Function CheckAvailableBalance(ByVal strRegistrationID As String, ByVal strAuthKey As String, ByVal strSerialKey As String) As Integer
@@ -344,10 +346,10 @@ Public Class MILEBEXMessengerLib
             httpRequest.Method = IIf(Me.__intMethodType = enmMethodType.mtPost, "POST", "GET")
 
             Using streamWriter As StreamWriter = New StreamWriter(httpRequest.GetRequestStream)
-
-                If Me.__strJSONBody Is Nothing OrElse Me.__strJSONBody.Trim.Length = 0 Then
+                Dim strJSONBody As String = Me.__strJSONBody
+                If strJSONBody Is Nothing OrElse strJSONBody.Trim.Length = 0 Then
                     If Me.__strMessage Is Nothing OrElse Me.__strMessage.Trim.Length = 0 Then
-                        Me.__strJSONBody = "{" & _
+                        strJSONBody = "{" & _
                                   String.Format("""{0}"" : ""{1}""", "token", Me.__strToken) & "," & _
                                   String.Format("""{0}"" : ""{1}""", "application", Me.__intAppType) & "," & _
                                      String.Format("""{0}"" : ""{1}""", "globalmessage", "") & "," & _
@@ -355,7 +357,7 @@ Public Class MILEBEXMessengerLib
                                   String.Format("""{0}"" : {1}", "data", "[" & Me.FinalFilePath & "]") & _
                                   "}"
                     Else
-                        Me.__strJSONBody = "{" & _
+                        strJSONBody = "{" & _
                             String.Format("""{0}"" : ""{1}""", "token", Me.__strToken) & "," & _
                             String.Format("""{0}"" : ""{1}""", "application", Me.__intAppType) & "," & _
                          String.Format("""{0}"" : ""{1}""", "globalmessage", HttpUtility.JavaScriptStringEncode(Me.__strMessage)) & "," & _
@@ -363,7 +365,7 @@ Public Class MILEBEXMessengerLib
                       "}"
                     End If
                 End If
-                streamWriter.Write(Me.__strJSONBody)
+                streamWriter.Write(strJSONBody)
                 streamWriter.Flush()
                 streamWriter.Close()
             End Using

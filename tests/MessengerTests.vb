@@ -28,6 +28,12 @@ Public Class MessengerTests
         Assert.Contains("919876543210" & vbTab & strMessage & vbTab, __Outbox())
         Assert.Contains("441234567890" & vbTab & strMessage & vbTab, __Outbox())
         Assert.Equal(3, New MILEBEXMessengerLib().CheckAvailableBalance("21", "k", "s"))
+
+        ' A second send on the same instance carries its own message.
+        objMessenger.MobileNo = "9876543210"
+        objMessenger.Message = strMessage & " again"
+        Assert.Equal(MILEBEXMessengerLib.enmRequestResult.Success, objMessenger.SendMessage())
+        Assert.Contains("919876543210" & vbTab & strMessage & " again" & vbTab, __Outbox())
     End Sub
 
     <Fact>
@@ -42,6 +48,11 @@ Public Class MessengerTests
         Assert.Contains("919876543210" & vbTab & strFileName & vbTab & "http://127.0.0.1/tally/whatsapp/Files/" & strFileName, __Outbox())
         Assert.False(File.Exists(Path.Combine(__strStubs, "ftproot/httpdocs/tally/whatsapp/Files", strFileName)))
         Assert.Equal(4, objMessenger.CheckAvailableBalance("22", "k", "s"))
+
+        ' Sent again on the same instance, the document goes up again from its own path.
+        objMessenger.MobileNo = "9123456780"
+        Assert.Equal(MILEBEXMessengerLib.enmRequestResult.Success, objMessenger.SendMessage())
+        Assert.Contains("919123456780" & vbTab & strFileName & vbTab & "http://127.0.0.1/tally/whatsapp/Files/" & strFileName, __Outbox())
     End Sub
 
     <Fact>
