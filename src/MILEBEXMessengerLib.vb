@@ -285,6 +285,8 @@ Public Class MILEBEXMessengerLib
 
 
                 Else
+                    Me.__intResult = enmRequestResult.ErrorSendingMessage
+                    Me.__strResponse = MSG_UNKNOWN_FAILURE
                     MsgBox("Could not sent request")
                 End If
 
@@ -322,7 +324,7 @@ Public Class MILEBEXMessengerLib
             Select Case Me.__intProviderType
                 Case enmProviderType.ptPickyAssist
                     __SendRequest = Me.__SendThroughPickyAssist
-                    Me.__IsRequestSent = True
+                    Me.__IsRequestSent = __SendRequest IsNot Nothing
                 Case Else
 
             End Select
@@ -403,12 +405,14 @@ Public Class MILEBEXMessengerLib
         Dim strPAStatusCode As Integer
         Dim objJSON As New JavaScriptSerializer()
         IsFailed = False
+        Me.__intResult = enmRequestResult.ErrorSendingMessage
         Try
 
             Try
                 myHttpWebResponse = httpRequest.GetResponse
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Throw
             End Try
 
 
@@ -443,7 +447,7 @@ Public Class MILEBEXMessengerLib
                 End Select
 
             End If
-        Catch webEx As WebException
+        Catch webEx As WebException When webEx.Response IsNot Nothing
             Using httpResponse As HttpWebResponse = DirectCast(webEx.Response, HttpWebResponse)
                 Using data As Stream = httpResponse.GetResponseStream
                     Dim reader = New StreamReader(data)

@@ -34,6 +34,11 @@ Public Class MessengerTests
         objMessenger.Message = strMessage & " again"
         Assert.Equal(MILEBEXMessengerLib.enmRequestResult.Success, objMessenger.SendMessage())
         Assert.Contains("919876543210" & vbTab & strMessage & " again" & vbTab, __Outbox())
+
+        ' A request that can't be built (a GET carries no body) fails and keeps the balance.
+        objMessenger.MethodType = MILEBEXMessengerLib.enmMethodType.mtGet
+        Assert.Equal(MILEBEXMessengerLib.enmRequestResult.ErrorSendingMessage, objMessenger.SendMessage())
+        Assert.Equal(2, objMessenger.CheckAvailableBalance("21", "k", "s"))
     End Sub
 
     <Fact>
