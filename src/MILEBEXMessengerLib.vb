@@ -673,7 +673,7 @@ Public Class MILEBEXMessengerLib
                     Return False
                 End Try
             End If
-            Return True
+            Return IsLoggedIn
         Catch ex As Exception
             MsgBox(ex.Message)
             Return False
