@@ -18,7 +18,7 @@ Public Class MILEBEXMessengerLib
     Private __strSerialKey As String
     Private __intAppType As enmAppType
     Private __strFinalMessage As String
-    Private __intRegistraitonID As Integer
+    Private __intRegistrationID As Integer
     Private __strAuthKey As String
     Private __intBalance As Integer
     Private __intCountryCode As Integer
@@ -175,7 +175,7 @@ Public Class MILEBEXMessengerLib
     End Property
     Public WriteOnly Property RegistrationID() As Integer
         Set(ByVal value As Integer)
-            __intRegistraitonID = value
+            __intRegistrationID = value
         End Set
     End Property
     Public WriteOnly Property AuthKey() As String
@@ -228,7 +228,7 @@ Public Class MILEBEXMessengerLib
             Me.__intAppType = CInt(strAppType)
             Me.__strMobileNo = strMobileNo
             Me.__strMessage = strMessage
-            Me.__intRegistraitonID = CInt(strRegistrationID)
+            Me.__intRegistrationID = CInt(strRegistrationID)
             Me.__strAuthKey = strAuthKey
             Me.__strFileName = strFileName
             Me.__strFilePath = strFilePath
@@ -300,7 +300,7 @@ Public Class MILEBEXMessengerLib
     End Function
     Public Function CheckAvailableBalance(ByVal strRegistrationID As String, ByVal strAuthKey As String, ByVal strSerialKey As String) As Integer
         Try
-            Me.__intRegistraitonID = CInt(strRegistrationID)
+            Me.__intRegistrationID = CInt(strRegistrationID)
             Me.__strAuthKey = strAuthKey
             Me.__strSerialKey = strSerialKey
             Me.__CheckBalance()
@@ -311,7 +311,7 @@ Public Class MILEBEXMessengerLib
     End Function
     Public Sub UpdateBalance(ByVal intRegistrationID As Integer, ByVal intBalance As Integer)
         Try
-            Me.__intRegistraitonID = intRegistrationID
+            Me.__intRegistrationID = intRegistrationID
             Me.__intBalance = intBalance
             Me.__UpdateBalance()
         Catch ex As Exception
@@ -534,7 +534,7 @@ Public Class MILEBEXMessengerLib
             Dim strResponse As String
             strURL = PORTAL_URL & "?" & _
                      "action=get_balance"
-            strURL = strURL & "&reg_id=" & Me.__intRegistraitonID & _
+            strURL = strURL & "&reg_id=" & Me.__intRegistrationID & _
                      "&user_pass_key=" & Me.__strAuthKey & _
                      "&user_serial_key=" & Me.__strSerialKey
             Me.__CreateWebRequest(strURL, "GET")
@@ -565,7 +565,7 @@ Public Class MILEBEXMessengerLib
             Dim strResponse As String
             strURL = PORTAL_URL & "?" & _
                      "action=update_balance"
-            strURL = strURL & "&" & "reg_id=" & Me.__intRegistraitonID & _
+            strURL = strURL & "&" & "reg_id=" & Me.__intRegistrationID & _
                      "&" & "balance=" & Me.__intBalance
             Me.__CreateWebRequest(strURL, "GET")
             Using r As HttpWebResponse = __objRequest.GetResponse
@@ -602,7 +602,7 @@ Public Class MILEBEXMessengerLib
             Dim strURL As String
             strURL = "http://www.messaging-portal.example/tally_reg/api.php?" & _
                      "action=get_balance"
-            strURL = strURL & "&reg_id=" & Me.__intRegistraitonID & _
+            strURL = strURL & "&reg_id=" & Me.__intRegistrationID & _
                      "&from_date=" & Now & _
                      "&request_to=" & Me.__strMobileNo & _
                      "&status=" & Me.__strResponse & _
