@@ -23,7 +23,7 @@ Public Class MILEBEXMessengerLib
     Private __intBalance As Integer
     Private __intCountryCode As Integer
     Private __objRequest As HttpWebRequest
-    Private __intPushId As String
+    Private __strPushId As String
     Private __IsRequestSent As Boolean
     Private __IsResponseReceived As Boolean
     Private __strJsonNoReply As String
@@ -402,7 +402,7 @@ Public Class MILEBEXMessengerLib
     Private Function __GetPickyAssistResponse(ByVal httpRequest As HttpWebRequest, ByRef IsFailed As Boolean)
         Dim myHttpWebResponse As HttpWebResponse
         Dim strResponse As String
-        Dim strPAStatusCode As Integer
+        Dim intPAStatusCode As Integer
         Dim objJSON As New JavaScriptSerializer()
         IsFailed = False
         Me.__intResult = enmRequestResult.ErrorSendingMessage
@@ -430,8 +430,8 @@ Public Class MILEBEXMessengerLib
                 End Select
 
             Else
-                strPAStatusCode = objJSON.Deserialize(Of PAStatus)(strResponse).status
-                Select Case strPAStatusCode
+                intPAStatusCode = objJSON.Deserialize(Of PAStatus)(strResponse).status
+                Select Case intPAStatusCode
                     Case enmPAStatusCode.Success : Me.__intResult = enmRequestResult.Success : strResponse = MSG_SUCCESS
                     Case enmPAStatusCode.AuthenticationFailed : Me.__intResult = enmRequestResult.UnAuthorized : strResponse = MSG_AUTH_FAIL
                     Case enmPAStatusCode.EmptyNumberList : Me.__intResult = enmRequestResult.EmptyNumberList : strResponse = MSG_EMPTY_NUMBER
