@@ -417,7 +417,7 @@ Public Class MILEBEXMessengerLib
 
 
             Using sr As StreamReader = New StreamReader(myHttpWebResponse.GetResponseStream)
-                strResponse = sr.ReadToEnd().ToString
+                strResponse = sr.ReadToEnd()
             End Using
             If myHttpWebResponse.StatusCode <> HttpStatusCode.OK Then
                 IsFailed = True
@@ -584,8 +584,6 @@ Public Class MILEBEXMessengerLib
         End Try
     End Sub
     Private Sub __CreateWebRequest(ByVal URL As String, ByVal Method As String)
-        Dim mybyte() As Byte = {}
-
         __objRequest = DirectCast(HttpWebRequest.Create(URL), HttpWebRequest)
         __objRequest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.0; en-US; rv:1.9.0.5) Gecko/2008120122 Firefox/3.0.5"
         __objRequest.ContentType = "application/x-www-form-urlencoded"
@@ -638,7 +636,7 @@ Public Class MILEBEXMessengerLib
             strFTPServer = FTP_SERVER
 
             strFTPRootFolder = "/httpdocs/tally/whatsapp"
-            intPort = "21"
+            intPort = 21
             Try
                 objFTP = New clsFTP(strFTPServer, strFTPRootFolder, strFTPUserName, strFTPPassword, intPort)
                 If objFTP.Login = True Then
@@ -696,7 +694,7 @@ Public Class MILEBEXMessengerLib
 
             strFTPServer = FTP_SERVER
             strFTPRootFolder = "/httpdocs/tally/whatsapp"
-            intPort = "21"
+            intPort = 21
             Try
                 objFTP = New clsFTP(strFTPServer, strFTPRootFolder, strFTPUserName, strFTPPassword, intPort)
                 If objFTP.Login = True Then
