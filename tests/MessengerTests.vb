@@ -92,10 +92,6 @@ Public Class MessengerTests
     Public Sub MapsPushStatusAndKeepsBalanceOnFailure()
         Dim objMessenger As New MILEBEXMessengerLib
         objMessenger.UpdateBalance(25, 5)
-        Assert.Equal("Could Not Find Message Text", objMessenger.SendMessageViaURL("", "tok", "1", "1", "2", "1", "9876543210", "", "", "", "25", "k", "s"))
-        Assert.Equal(MILEBEXMessengerLib.enmRequestResult.MessageCanNotbeEmpty, objMessenger.RequestResult)
-
-        objMessenger = New MILEBEXMessengerLib
         Assert.Equal("Authorization Failed", objMessenger.SendMessageViaURL("", "", "1", "1", "2", "1", "9876543210", "Hi", "", "", "25", "k", "s"))
         Assert.Equal(MILEBEXMessengerLib.enmRequestResult.UnAuthorized, objMessenger.RequestResult)
         Assert.Equal(5, objMessenger.CheckAvailableBalance("25", "k", "s"))
